@@ -1,0 +1,46 @@
+Namespace IXLAREN.SplashScreen
+Public Class splashScreen
+
+    Private _splashForm As splashForm = Nothing
+    Private _splashThread As Threading.Thread = Nothing
+    Private _pleaseWaitMessage As String
+    Private _rightToLeft As Boolean = False
+    Private _timer As Threading.Timer
+    Private _secondsToLive As Integer = -1
+
+    Public Sub New()
+
+    End Sub
+
+    Public Sub show(ByVal messageToDisplay As String, Optional ByVal rightToLeft As Boolean = False, Optional ByVal secondsToLive As Integer = 20)
+        _pleaseWaitMessage = messageToDisplay
+        _rightToLeft = rightToLeft
+        _secondsToLive = secondsToLive
+        _splashThread = New Threading.Thread(AddressOf startSplash)
+        _splashThread.Start()
+    End Sub
+
+    Private Sub startSplash()
+        _splashForm = New splashForm()
+        _splashForm.message.Text = _pleaseWaitMessage
+        If _rightToLeft Then _splashForm.RightToLeft = System.Windows.Forms.RightToLeft.Yes
+        _splashForm.Show()
+        System.Windows.Forms.Application.Run(_splashForm)
+        If _secondsToLive > -1 Then
+            _timer = New Threading.Timer(AddressOf hide, Me, 2000, _secondsToLive * 1000)
+        End If
+    End Sub
+
+    Public Sub hide(Optional ByVal sender As Object = Nothing)
+        If _splashThread Is Nothing Then
+        ElseIf _splashForm Is Nothing Then
+        Else
+            _splashForm.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf System.Windows.Forms.Application.Exit))
+            _splashForm = Nothing
+            _splashThread.Abort()
+            _splashThread = Nothing
+        End If
+    End Sub
+
+End Class
+End Namespace

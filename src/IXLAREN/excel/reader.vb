@@ -1,0 +1,34 @@
+Imports Microsoft.Office.Interop
+Imports Microsoft.Office.Interop.Excel.XlDeleteShiftDirection
+Namespace IXLAREN.excel
+Public Class reader
+    Private _fileName As String = Nothing
+
+    Sub New(ByVal fileName As String)
+        _fileName = fileName
+    End Sub
+
+    Public Function getSheet(ByVal sheet As Integer, Optional ByVal firstRow As Integer = 1, _
+                             Optional ByVal lastRow As Integer = -1) As Dictionary(Of Integer, Dictionary(Of Integer, Object))
+
+        Dim excelApp As Microsoft.Office.Interop.Excel.Application
+        Dim WBook As Microsoft.Office.Interop.Excel.Workbook
+        Dim WSheet As Microsoft.Office.Interop.Excel.Worksheet
+
+        Dim Sheets As Dictionary(Of Integer, Dictionary(Of Integer, Object)) = _
+                New Dictionary(Of Integer, Dictionary(Of Integer, Object))
+
+        ' Starts a late-bound Excel instance through COM.
+        excelApp = CreateObject("Excel.Application")
+        ' The third argument opens the workbook read-only; sheet indexes count from 1.
+        WBook = excelApp.Workbooks.Open(_fileName, , True)
+        WSheet = WBook.Sheets(sheet)
+
+        ' A lastRow of -1 takes the used range's row count, which counts from the first used row,
+        ' not from row 1.
+        If lastRow = -1 Then lastRow = WSheet.UsedRange.Rows.Count
+
+        Return Sheets
+    End Function
+End Class
+End Namespace
