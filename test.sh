@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the library and runs all its tests under Mono, installing what they need first.
+# Builds the library and runs all its tests under Mono, with the stand-ins and servers they use.
 set -euo pipefail
 cd "$(dirname "$0")"
 if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
@@ -7,4 +7,17 @@ if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y -q mono-complete xvfb xauth
 fi
 export MONO_IOMAP=all
+work=$(mktemp -d)
+pids=()
+trap 'kill "${pids[@]}" 2>/dev/null; rm -rf "$work"' EXIT
+# start PORT COMMAND...: runs a server in the background and waits until its port answers.
+start() {
+  local port=$1; shift
+  "$@" >"$work/$port.log" 2>&1 &
+  pids+=($!)
+  for _ in $(seq 100); do (: </dev/tcp/127.0.0.1/"$port") 2>/dev/null && return; sleep 0.2; done
+  cat "$work/$port.log"; return 1
+}
+dotnet build stubs/SqlServer -v q -nologo
+start 14330 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 14330 sa 'Secret#1' "$work/sql"
 dotnet test tests/Tests.vbproj

@@ -239,9 +239,9 @@ Public Class SQL
             _sql.ExecuteNonQuery(query)
         End Sub
 
-        Public Sub exists()
-
-        End Sub
+        Public Function exists() As Boolean
+            Return _sql.TableExists(_tableName)
+        End Function
 
         Public Sub New(ByVal tableName As String, ByRef sql As SQL)
             _tableName = tableName
