@@ -456,7 +456,7 @@ Public Module Main
         xmlSettings.IndentChars = ("    ")
         Dim XmlWriter As XmlWriter = XmlWriter.Create(FileName, xmlSettings)
 
-        XmlWriter.WriteStartElement("root")
+        XmlWriter.WriteStartElement("Root")
 
         For Each key As String In SettingsHash.Keys
             XmlWriter.WriteStartElement("setting")
@@ -466,7 +466,7 @@ Public Module Main
         Next
         XmlWriter.WriteEndElement()
 
-        XmlWriter.Flush()
+        XmlWriter.Close()
     End Sub
 
 #End Region
@@ -717,7 +717,8 @@ Public Module Main
 
         ' The path begins with "//", so it searches the whole document xmlNode belongs to, not
         ' only its subtree.
-        For Each xmlChildNode As XmlNode In xmlNode.SelectNodes("//node()[@Feature]")
+        ' The nodes are listed before any is removed: the list is read lazily, and a removal ends it.
+        For Each xmlChildNode As XmlNode In xmlNode.SelectNodes("//node()[@Feature]").Cast(Of XmlNode).ToList()
             ' If parent is remvied - remove sub nodes aswell
             If xmlChildNode.ParentNode IsNot Nothing AndAlso xmlNodeShouldBeRemoved(xmlChildNode.ParentNode, featuresToKeepInXML) Then
                 Continue For
@@ -806,8 +807,8 @@ Public Module Main
                 ' CRs split only outside quotes, so a quoted field may span lines.
                 If ch = """"c Then firstQuote = Not firstQuote
 
-                If ch = vbCr AndAlso xcols = 0 Then
-                    ' Ignore empty line at start
+                If ch = vbCr AndAlso xcols = 0 AndAlso txt.Substring(lastRowBreak, row - lastRowBreak).Trim = "" Then
+                    ' Ignore an empty line
                     row += 1
                 Else
                     If (ch = separator OrElse ch = vbCr) AndAlso Not firstQuote Then
