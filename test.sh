@@ -20,4 +20,6 @@ start() {
 }
 dotnet build stubs/SqlServer -v q -nologo
 start 14330 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 14330 sa 'Secret#1' "$work/sql"
+dotnet build stubs/SmsGateway -v q -nologo
+start 18080 dotnet stubs/SmsGateway/bin/Debug/net10.0/SmsGateway.dll 18080 ILS 'acme:Pa55:10,SMS_USERNAME:SMS_PASSWORD:1' '972:0.25,1:0.05'
 dotnet test tests/Tests.vbproj

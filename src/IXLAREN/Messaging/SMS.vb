@@ -118,6 +118,7 @@ Public Class SMS
     End Function
 
     Public Function send(ByVal destinationCountryCode As String, ByVal destinationPhoneNumbers As String, ByVal sourceNameOrPhoneNumber As String, ByVal message As String, ByVal isTest As Boolean, ByVal isUnicode As Boolean) As smsSendingResult
+        If providers(_provider.ToString()) = IXLAREN.Messaging.provider.officeCore Then Return send_officeCore(destinationCountryCode, destinationPhoneNumbers, sourceNameOrPhoneNumber, message, isTest, isUnicode)
 
         'Remove leading zeros in phone numbers ( if exist )
         Dim numbersList As [String]() = destinationPhoneNumbers.Split(","c)
