@@ -1,27 +1,12 @@
 Imports System.Drawing
 Imports System.Globalization
-Imports System.Threading
 Imports System.Xml
 
 ' Tests share the current directory, the culture and the servers: one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class MainTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
-    Private ReadOnly _oldFolder As String = Environment.CurrentDirectory
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-        Environment.CurrentDirectory = _folder
-        Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.CurrentDirectory = _oldFolder
-        Directory.Delete(_folder, True)
-    End Sub
+    Inherits FolderTest
 
     <Fact>
     Public Sub FormatMsgFillsTagsFromTheHash()
