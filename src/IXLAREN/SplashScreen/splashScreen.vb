@@ -25,10 +25,10 @@ Public Class splashScreen
         _splashForm.message.Text = _pleaseWaitMessage
         If _rightToLeft Then _splashForm.RightToLeft = System.Windows.Forms.RightToLeft.Yes
         _splashForm.Show()
-        System.Windows.Forms.Application.Run(_splashForm)
         If _secondsToLive > -1 Then
-            _timer = New Threading.Timer(AddressOf hide, Me, 2000, _secondsToLive * 1000)
+            _timer = New Threading.Timer(AddressOf hide, Me, _secondsToLive * 1000, Threading.Timeout.Infinite)
         End If
+        System.Windows.Forms.Application.Run(_splashForm)
     End Sub
 
     Public Sub hide(Optional ByVal sender As Object = Nothing)

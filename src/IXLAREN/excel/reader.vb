@@ -28,6 +28,18 @@ Public Class reader
         ' not from row 1.
         If lastRow = -1 Then lastRow = WSheet.UsedRange.Rows.Count
 
+        ' Each row maps column numbers, over the used columns, to the cells' values.
+        Dim lastColumn As Integer = WSheet.UsedRange.Columns.Count
+        For row As Integer = firstRow To lastRow
+            Dim cells As New Dictionary(Of Integer, Object)
+            For column As Integer = 1 To lastColumn
+                cells(column) = WSheet.Cells(row, column).Value
+            Next
+            Sheets(row) = cells
+        Next
+        WBook.Close()
+        excelApp.Quit()
+
         Return Sheets
     End Function
 End Class
