@@ -175,6 +175,12 @@ Public Class MainTests
     End Sub
 
     <Fact>
+    Public Sub AsksWmiForTheOwnerOfAProcess()
+        ' Mono does not implement WMI's queries; on Windows this gives the user name.
+        Assert.Throws(Of NotImplementedException)(Function() Main.GetProcessUserName(Process.GetCurrentProcess()))
+    End Sub
+
+    <Fact>
     Public Sub SwitchesTheResourceCulture()
         Try
             Main.setCulture(New CultureInfo("he"))
