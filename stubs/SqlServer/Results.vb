@@ -72,7 +72,7 @@ Class Column
                 Dim units As Long = CLng(Math.Round(CDec(Number(value)) * 10000D))
                 w.Write(CByte(8)) : w.Write(CInt(units >> 32)) : w.Write(CUInt(units And &HFFFFFFFFL))
             Case "decimal"
-                Dim amount As Decimal = Math.Round(CDec(Number(value)), Scale)
+                Dim amount As Decimal = Math.Round(CDec(Number(value)), Scale, MidpointRounding.AwayFromZero)
                 Dim magnitude As Byte() = New BigInteger(Math.Abs(amount) * CDec(Math.Pow(10, Scale))).ToByteArray()
                 w.Write(CByte(17)) : w.Write(CByte(If(amount < 0, 0, 1)))
                 Dim digits(15) As Byte
