@@ -19,11 +19,9 @@ Public MustInherit Class FolderTest
         Directory.Delete(Folder, True)
     End Sub
 
-    ''' <summary>Runs a call that ends by handing a file to the desktop, which Mono cannot do on Linux.</summary>
+    ''' <summary>Runs a call that ends by handing a file to the desktop, which Mono cannot do on Linux:
+    ''' the call must reach that hand-off.</summary>
     Protected Shared Sub HandOff(ByVal action As Action)
-        Try
-            action()
-        Catch ex As ComponentModel.Win32Exception
-        End Try
+        Assert.Throws(Of ComponentModel.Win32Exception)(action)
     End Sub
 End Class

@@ -24,12 +24,14 @@ Public Class HandOffTests
         report.AddReportLine(New String() {"plain", "line"})
         Assert.True(report.errorsExists)
         HandOff(Sub() report.showReport())
-        Assert.Equal("Error,More info,Row," & vbCrLf & """bad, value"",""say """"hi"""""","""",""5""" & vbCrLf & "plain,line" & vbCrLf,
-                     File.ReadAllText(Today & "-0001.csv"))
+        Dim expected As String = "Error,More info,Row," & vbCrLf & """bad, value"",""say """"hi"""""","""",""5""" & vbCrLf & "plain,line" & vbCrLf
+        Assert.Equal(expected, File.ReadAllText(Today & "-0001.csv"))
+        HandOff(Sub() report.showReport(System.Text.Encoding.Unicode))
+        Assert.Equal(expected, File.ReadAllText(Today & "-0002.csv", System.Text.Encoding.Unicode))
         report.clearReport()
         Assert.False(report.errorsExists)
         report.showReport()
-        Assert.False(File.Exists(Today & "-0002.csv"))
+        Assert.False(File.Exists(Today & "-0003.csv"))
     End Sub
 
 End Class

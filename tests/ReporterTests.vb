@@ -8,8 +8,9 @@ Public Class ReporterTests
         Dim sql As SQL = SqlTests.Connect("reports")
         sql.table("sales").drop()
         sql.ExecuteNonQuery("create table sales (region nvarchar(20), city nvarchar(20), qty int, price float, amount money, sold datetime)" & vbCrLf & "GO" & vbCrLf &
-            "insert into sales values ('North', 'Haifa', 2, 1.5, 3, '2010-04-15'), ('North', 'Haifa', 4, 2.25, 9, '2010-04-16'), ('North', 'Acre', 1, 10, 10, '2010-05-01'), ('South', 'Eilat<', 3, 0.5, null, '2010-06-30 13:45:00')")
+            "insert into sales values ('North', 'Haifa', 2, 1.5, 3, '2010-04-15'), ('North', 'Haifa', 4, 2.25, 9, '2010-04-16'), ('North', 'Acre', 1, 10, 10, '2010-05-01'), ('South, ""Negev""', 'Eilat<', 3, 0.5, null, '2010-06-30 13:45:00')")
         sql.Disconnect()
+        Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
     End Sub
 
     Private Shared Function NewReporter(Optional ByVal culture As CultureInfo = Nothing) As Reporter
@@ -41,18 +42,18 @@ Public Class ReporterTests
         report.GroupingSubtotalColumns = {2, 4}
         report.grandTotalColumns = {2, 4}
         Assert.Equal("""qty"",""price"",""amount"",""sold""," & vbCrLf &
-                     "North" & vbCrLf & "Acre" & vbCrLf &
+                     """North""" & vbCrLf & """Acre""" & vbCrLf &
                      """1"",""10"",""10.0000"",""05/01/2010 00:00:00""," & vbCrLf &
                      """1"",""Total Acre"",""10"",""""," & vbCrLf & vbCrLf &
-                     "Haifa" & vbCrLf &
+                     """Haifa""" & vbCrLf &
                      """2"",""1.5"",""3.0000"",""04/15/2010 00:00:00""," & vbCrLf &
                      """4"",""2.25"",""9.0000"",""04/16/2010 00:00:00""," & vbCrLf &
                      """6"",""Total Haifa"",""12"",""""," & vbCrLf & vbCrLf &
                      """7"",""Total North"",""22"",""""," & vbCrLf & vbCrLf &
-                     "South" & vbCrLf & "Eilat<" & vbCrLf &
+                     """South, """"Negev""""""" & vbCrLf & """Eilat<""" & vbCrLf &
                      """3"",""0.5"","""",""06/30/2010 13:45:00""," & vbCrLf &
                      """3"",""Total Eilat<"",""0"",""""," & vbCrLf & vbCrLf &
-                     """3"",""Total South"",""0"",""""," & vbCrLf & vbCrLf &
+                     """3"",""Total South, """"Negev"""""",""0"",""""," & vbCrLf & vbCrLf &
                      """10"",""Grand total"",""22"",""""," & vbCrLf & vbCrLf,
                      report.Get_Query_As_CSV(Sales))
     End Sub
@@ -68,8 +69,8 @@ Public Class ReporterTests
                      """North"",""2"",""1.5"",""3.0000""," & vbCrLf &
                      """North"",""4"",""2.25"",""9.0000""," & vbCrLf &
                      """Summary for North"",""7"","""",""314.285714285714""," & vbCrLf & vbCrLf &
-                     """South"",""3"",""0.5"",""""," & vbCrLf &
-                     """Summary for South"",""3"","""",""""," & vbCrLf & vbCrLf,
+                     """South, """"Negev"""""",""3"",""0.5"",""""," & vbCrLf &
+                     """Summary for South, """"Negev"""""",""3"","""",""""," & vbCrLf & vbCrLf,
                      report.Get_Query_As_CSV(Sales))
     End Sub
 
@@ -95,7 +96,7 @@ Public Class ReporterTests
         report.IncludeRowInTotal = Function(ByRef reader As SqlDataReader) CInt(reader("qty")) < 4
         Assert.Equal("""city"",""qty""," & vbCrLf &
                      """Acre"",""1""," & vbCrLf & """Haifa"",""2""," & vbCrLf & """Haifa"",""4""," & vbCrLf & """Eilat<"",""3""," & vbCrLf &
-                     """city"",""qty"",""Grand total"",""6""," & vbCrLf & vbCrLf,
+                     """city"",""qty""," & vbCrLf & """Grand total"",""6""," & vbCrLf & vbCrLf,
                      report.Get_Query_As_CSV(Sales))
     End Sub
 

@@ -71,13 +71,13 @@ Public Class SimpleErrorReporter
 
         For Each C As [String] In _Columns
             System.IO.File.AppendAllText(Temp, C, _defaultEncoding)
-            System.IO.File.AppendAllText(Temp, ",")
+            System.IO.File.AppendAllText(Temp, ",", _defaultEncoding)
         Next
-        System.IO.File.AppendAllText(Temp, vbNewLine)
+        System.IO.File.AppendAllText(Temp, vbNewLine, _defaultEncoding)
 
         For Each R As [String] In _Strings
             System.IO.File.AppendAllText(Temp, R, _defaultEncoding)
-            System.IO.File.AppendAllText(Temp, vbNewLine)
+            System.IO.File.AppendAllText(Temp, vbNewLine, _defaultEncoding)
         Next
 
         'Open the error report

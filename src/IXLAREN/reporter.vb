@@ -363,9 +363,11 @@ skipNextDo:
         If summaryHash Is Nothing Then Return Nothing
 
         Dim rowData As String = ""
-        ' When enabled, the column header row is repeated before each summary line.
+        ' When enabled, the column header row is repeated before each summary line. A CSV header
+        ' has no line break of its own, so one is added here, as in _combineHeaderAndBody.
         If _repeatTitleBeforeSummation Then
             rowData = _getReportHeader(outputType)
+            If outputType = outputTypes.csv Then rowData += vbNewLine
         End If
         If outputType = outputTypes.csv AndAlso (Not summaryText Is Nothing) Then _
             summaryText = summaryText.Replace("""", """""")
@@ -592,7 +594,7 @@ skipNextDo:
             Select Case outputType
                 Case outputTypes.html : reportBody += String.Format("<tr class='groupheader'><td colspan='{0}'>{1}{2}</td></tr>", _
                                                                            ShownColumns.Count, Repeat("&nbsp;", 2 * j), System.Net.WebUtility.HtmlEncode(_sqlReader.Item(j).ToString))
-                Case outputTypes.csv : reportBody += String.Format("{0}" & vbNewLine, _sqlReader.Item(j).ToString.Replace("""", """"""))
+                Case outputTypes.csv : reportBody += String.Format("""{0}""" & vbNewLine, _sqlReader.Item(j).ToString.Replace("""", """"""))
             End Select
         Next
         Return reportBody
