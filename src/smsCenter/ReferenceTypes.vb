@@ -64,84 +64,44 @@ Namespace smsCenter
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
     Public Class SendMessageWithPriceCompletedEventArgs
-        Inherits System.ComponentModel.AsyncCompletedEventArgs
-        
-        Private results() As Object
+        Inherits SendMessageCompletedEventArgs
         
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
-            MyBase.New(exception, cancelled, userState)
-            Me.results = results
+            MyBase.New(results, exception, cancelled, userState)
         End Sub
-        
-        Public ReadOnly Property Result() As SendMessageReturnValues
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SendMessageReturnValues)
-            End Get
-        End Property
     End Class
     
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.5420"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
     Public Class SendMessagesCompletedEventArgs
-        Inherits System.ComponentModel.AsyncCompletedEventArgs
-        
-        Private results() As Object
+        Inherits SendMessageCompletedEventArgs
         
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
-            MyBase.New(exception, cancelled, userState)
-            Me.results = results
+            MyBase.New(results, exception, cancelled, userState)
         End Sub
-        
-        Public ReadOnly Property Result() As SendMessageReturnValues
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SendMessageReturnValues)
-            End Get
-        End Property
     End Class
     
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.5420"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
     Public Class SendMessagesWithPriceCompletedEventArgs
-        Inherits System.ComponentModel.AsyncCompletedEventArgs
-        
-        Private results() As Object
+        Inherits SendMessageCompletedEventArgs
         
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
-            MyBase.New(exception, cancelled, userState)
-            Me.results = results
+            MyBase.New(results, exception, cancelled, userState)
         End Sub
-        
-        Public ReadOnly Property Result() As SendMessageReturnValues
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SendMessageReturnValues)
-            End Get
-        End Property
     End Class
     
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.5420"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
     Public Class SendMessagesV2CompletedEventArgs
-        Inherits System.ComponentModel.AsyncCompletedEventArgs
-        
-        Private results() As Object
+        Inherits SendMessageCompletedEventArgs
         
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
-            MyBase.New(exception, cancelled, userState)
-            Me.results = results
+            MyBase.New(results, exception, cancelled, userState)
         End Sub
-        
-        Public ReadOnly Property Result() As SendMessageReturnValues
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SendMessageReturnValues)
-            End Get
-        End Property
     End Class
     
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.5420"),  _
