@@ -22,7 +22,10 @@ start() {
 dotnet build stubs/SqlServer -v q -nologo
 start 14330 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 14330 sa 'Secret#1' "$work/sql"
 dotnet build stubs/SmsGateway -v q -nologo
-start 18080 dotnet stubs/SmsGateway/bin/Debug/net10.0/SmsGateway.dll 18080 ILS 'acme:Pa55:10,SMS_USERNAME:SMS_PASSWORD:1' '972:0.25,1:0.05'
+start 18080 dotnet stubs/SmsGateway/bin/Debug/net10.0/SmsGateway.dll 18080 ILS 'acme:Pa55:10,SMS_USERNAME:SMS_PASSWORD:1' '972:0.25,1:0.05' "$work/sms.pem"
+# Mono trusts the SMS stand-in's certificate from a certificate store of the tests' own.
+export XDG_CONFIG_HOME="$work/config"
+cert-sync --quiet --user "$work/sms.pem"
 export FTP_ROOT="$work/ftp" MAIL_DIR="$work/mail"
 mkdir -p "$FTP_ROOT/in"
 start 2121 /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -w -u tester -P 'Ftp#1' -d "$FTP_ROOT"

@@ -21,10 +21,10 @@ Public Class HandOffTests
         Assert.False(report.errorsExists)
         report.AddColumns(New String() {"Row"})
         report.AddReportLine("bad, value", "say ""hi""", Nothing, 5)
-        report.AddReportLine(New String() {"plain", "line"})
+        report.AddReportLine(New String() {"plain", "a, b"})
         Assert.True(report.errorsExists)
         HandOff(Sub() report.showReport())
-        Dim expected As String = "Error,More info,Row," & vbCrLf & """bad, value"",""say """"hi"""""","""",""5""" & vbCrLf & "plain,line" & vbCrLf
+        Dim expected As String = "Error,More info,Row," & vbCrLf & """bad, value"",""say """"hi"""""","""",""5""" & vbCrLf & """plain"",""a, b""" & vbCrLf
         Assert.Equal(expected, File.ReadAllText(Today & "-0001.csv"))
         HandOff(Sub() report.showReport(System.Text.Encoding.Unicode))
         Assert.Equal(expected, File.ReadAllText(Today & "-0002.csv", System.Text.Encoding.Unicode))

@@ -101,6 +101,10 @@ Public Class MainTests
         Main.Save_File(New String() {"x", "y", "z"}, "b.txt", System.Text.Encoding.UTF8)
         Assert.Equal(3, Main.CountLinesInFile("b.txt"))
         Assert.Equal(3L, Main.File_Count_Rows("b.txt"))
+        Using reading As New FileStream("b.txt", FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.Equal(3, Main.CountLinesInFile("b.txt"))
+            Assert.Equal(3L, Main.File_Count_Rows("b.txt"))
+        End Using
         Dim name As String = String.Format("brameVik-{0:yyyy-MM-dd}-1.log", Now)
         Main.saveTemporaryFile("log", "log")
         Assert.Equal("log", File.ReadAllText(name))

@@ -44,17 +44,17 @@ Public Class ReporterTests
         Assert.Equal("""qty"",""price"",""amount"",""sold""," & vbCrLf &
                      """North""" & vbCrLf & """Acre""" & vbCrLf &
                      """1"",""10"",""10.0000"",""05/01/2010 00:00:00""," & vbCrLf &
-                     """1"",""Total Acre"",""10"",""""," & vbCrLf & vbCrLf &
+                     """1"","""",""10"",""""," & vbCrLf & vbCrLf &
                      """Haifa""" & vbCrLf &
                      """2"",""1.5"",""3.0000"",""04/15/2010 00:00:00""," & vbCrLf &
                      """4"",""2.25"",""9.0000"",""04/16/2010 00:00:00""," & vbCrLf &
-                     """6"",""Total Haifa"",""12"",""""," & vbCrLf & vbCrLf &
-                     """7"",""Total North"",""22"",""""," & vbCrLf & vbCrLf &
+                     """6"","""",""12"",""""," & vbCrLf & vbCrLf &
+                     """7"","""",""22"",""""," & vbCrLf & vbCrLf &
                      """South, """"Negev""""""" & vbCrLf & """Eilat<""" & vbCrLf &
                      """3"",""0.5"","""",""06/30/2010 13:45:00""," & vbCrLf &
-                     """3"",""Total Eilat<"",""0"",""""," & vbCrLf & vbCrLf &
-                     """3"",""Total South, """"Negev"""""",""0"",""""," & vbCrLf & vbCrLf &
-                     """10"",""Grand total"",""22"",""""," & vbCrLf & vbCrLf,
+                     """3"","""",""0"",""""," & vbCrLf & vbCrLf &
+                     """3"","""",""0"",""""," & vbCrLf & vbCrLf &
+                     """10"","""",""22"",""""," & vbCrLf & vbCrLf,
                      report.Get_Query_As_CSV(Sales))
     End Sub
 
@@ -72,6 +72,34 @@ Public Class ReporterTests
                      """South, """"Negev"""""",""3"",""0.5"",""""," & vbCrLf &
                      """Summary for South, """"Negev"""""",""3"","""",""""," & vbCrLf & vbCrLf,
                      report.Get_Query_As_CSV(Sales))
+        Dim skipping As Reporter = NewReporter()
+        skipping.HiddenColumns = {1, 3, 4, 5}
+        skipping.subtotalColumns.Add(0, {2})
+        skipping.IncludeRow = Function(ByRef reader As SqlDataReader) CStr(reader("region")) = "North"
+        Assert.EndsWith("""Summary for North"",""7""," & vbCrLf & vbCrLf, skipping.Get_Query_As_CSV(Sales))
+        ' An integer percentage of a zero total is left empty.
+        Dim zero As Reporter = NewReporter()
+        zero.grandTotalColumns = {1, 2}
+        zero.addPercentageColumn(1, 1, 2)
+        Assert.Equal("""city"",""qty"",""none""," & vbCrLf & """Acre"",""1"",""0""," & vbCrLf & """Grand total"",,""0""," & vbCrLf & vbCrLf,
+                     zero.Get_Query_As_CSV("select city, qty, 0 * qty as none from sales where qty = 1"))
+    End Sub
+
+    <Fact>
+    Public Sub StartsAnInnerGroupUnderEachOuterGroupAndEachReportAfresh()
+        Dim report As Reporter = NewReporter()
+        report.GroupingLevel = 2
+        report.GroupingSubtotalColumns = {3}
+        report.grandTotalColumns = {3}
+        Dim south As String = """South, """"Negev""""""" & vbCrLf & """Shop""" & vbCrLf & """Eilat<"",""3""," & vbCrLf &
+                              """Total Shop"",""3""," & vbCrLf & vbCrLf & """Total South, """"Negev"""""",""3""," & vbCrLf & vbCrLf
+        Assert.Equal("""city"",""qty""," & vbCrLf & """North""" & vbCrLf & """Shop""" & vbCrLf &
+                     """Acre"",""1""," & vbCrLf & """Haifa"",""2""," & vbCrLf & """Haifa"",""4""," & vbCrLf &
+                     """Total Shop"",""7""," & vbCrLf & vbCrLf & """Total North"",""7""," & vbCrLf & vbCrLf &
+                     south & """Grand total"",""10""," & vbCrLf & vbCrLf,
+                     report.Get_Query_As_CSV("select region, 'Shop', city, qty from sales order by region, qty"))
+        Assert.Equal("""city"",""qty""," & vbCrLf & south & """Grand total"",""3""," & vbCrLf & vbCrLf,
+                     report.Get_Query_As_CSV("select region, 'Shop', city, qty from sales where qty = 3"))
     End Sub
 
     <Fact>

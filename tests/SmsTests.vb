@@ -48,11 +48,11 @@ Public Class SmsTests
         Assert.Equal(1, SMS.getSMSCountForMessage(New String("a"c, 160), False))
         Assert.Equal(2, SMS.getSMSCountForMessage(New String("a"c, 161), False))
         Assert.Equal(3, SMS.getSMSCountForMessage(New String("a"c, 459), False))
-        Assert.Equal(1, SMS.getSMSCountForMessage(New String("א"c, 80), True))
-        Assert.Equal(2, SMS.getSMSCountForMessage(New String("א"c, 81), True))
-        Assert.Equal(3, SMS.getSMSCountForMessage(New String("א"c, 229), True))
+        Assert.Equal(1, SMS.getSMSCountForMessage(New String("א"c, 70), True))
+        Assert.Equal(2, SMS.getSMSCountForMessage(New String("א"c, 71), True))
+        Assert.Equal(3, SMS.getSMSCountForMessage(New String("א"c, 201), True))
         Assert.Equal("The message is too long to be sent as 3 SMS messages", Assert.Throws(Of Exception)(Function() SMS.getSMSCountForMessage(New String("a"c, 460), False)).Message)
-        Assert.Throws(Of Exception)(Function() SMS.getSMSCountForMessage(New String("א"c, 230), True))
+        Assert.Throws(Of Exception)(Function() SMS.getSMSCountForMessage(New String("א"c, 202), True))
     End Sub
 
     <Fact>

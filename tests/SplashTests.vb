@@ -43,4 +43,17 @@ Public Class SplashTests
         Assert.InRange((Now - shown).TotalSeconds, 0.9, 5)
     End Sub
 
+    <Fact>
+    Public Sub HidesOnlyItselfEvenRightAfterBeingShown()
+        Using program As New Form()
+            program.Show()
+            Dim splash As New splashScreen()
+            splash.show("Loading", False, -1)
+            splash.hide()
+            Threading.Thread.Sleep(1000)
+            WaitForSplash(False)
+            Assert.Contains(program, Application.OpenForms.Cast(Of Form)())
+        End Using
+    End Sub
+
 End Class

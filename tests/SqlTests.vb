@@ -12,7 +12,7 @@ Public Class SqlTests
         Dim sql As SQL = Connect("job17")
         sql.table("people").drop()
         Dim changed As Integer = sql.ExecuteNonQuery("create table people (id int, name nvarchar(50), salary money)" & vbCrLf & "GO" & vbCrLf &
-            "insert into people values (1, 'Ann', 10.5), (2, 'Ben', 20)" & vbCrLf & "GO" & vbCrLf & "insert into people values (3, 'Cy', null)")
+            "insert into people values (1, 'Ann', 10.5), (2, 'Ben', 20)" & vbCrLf & "go" & vbCrLf & "insert into people values (3, 'GO Cy', null)")
         Assert.Equal(2, changed)
         Assert.Equal(3, sql.ExecuteScalarQuery("select count(*) from people"))
         Assert.Null(sql.ExecuteScalarQuery("select salary from people where id = 3"))
@@ -39,7 +39,12 @@ Public Class SqlTests
         Assert.Equal(3L, CLng(sql.ExecuteScalarQuery("select sum(amount) from ledger")))
         sql.RollbackSTransaction()
         Assert.Equal(1L, CLng(sql.ExecuteScalarQuery("select sum(amount) from ledger")))
+        ' With the transaction over, a non-query runs on its own connection beside an open reader.
+        Using reader = sql.ExecuteQuery("select amount from ledger")
+            Assert.Equal(1, sql.ExecuteNonQuery("insert into ledger values (4)"))
+        End Using
         sql.Disconnect()
+        Assert.Throws(Of Exception)(Function() sql.ExecuteNonQuery("insert into ledger values (8)"))
     End Sub
 
     <Fact>

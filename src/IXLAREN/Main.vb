@@ -185,9 +185,10 @@ Public Module Main
     Public Function Image_Get_Dimension(ByVal FullPath As String, ByRef Height As Integer, ByRef Width As Integer) As Boolean
         ' Any failure returns False and leaves Height and Width unchanged.
         Try
-            Dim myImage As Image = Image.FromFile(FullPath)
-            Height = myImage.Height
-            Width = myImage.Width
+            Using myImage As Image = Image.FromFile(FullPath)
+                Height = myImage.Height
+                Width = myImage.Width
+            End Using
             Return True
         Catch ex As Exception
             Return False
@@ -202,7 +203,7 @@ Public Module Main
         Dim LineCount As Integer = 0
         Try
             Dim Reader As StreamReader = Nothing
-            Dim Stream As FileStream = New FileStream(FileName, FileMode.Open)
+            Dim Stream As FileStream = New FileStream(FileName, FileMode.Open, FileAccess.Read)
             Reader = New StreamReader(Stream, System.Text.Encoding.Default)
             While Reader.ReadLine IsNot Nothing
                 LineCount += 1
@@ -551,7 +552,7 @@ Public Module Main
         ' and otherwise reads UTF-8.
         Try
             ' Open file
-            Stream = New FileStream(FileName, FileMode.Open)
+            Stream = New FileStream(FileName, FileMode.Open, FileAccess.Read)
 
             ' Open reader
             Reader = New StreamReader(Stream)
@@ -615,7 +616,7 @@ Public Module Main
         If stringToCast Is Nothing Then stringToCast = defaultValue
         If stringToCast Is Nothing Then Throw New Exception(String.Format("Trying to cast empty object (Nothing) to integer ({0})", extraInfo))
         If stringToCast.ToString.Trim.Length = 0 Then stringToCast = defaultValue
-        If stringToCast.ToString.Trim.Length = 0 Then Throw New Exception(String.Format("Trying to cast blank string to integer ({0})", extraInfo))
+        If stringToCast Is Nothing OrElse stringToCast.ToString.Trim.Length = 0 Then Throw New Exception(String.Format("Trying to cast blank string to integer ({0})", extraInfo))
 
         ' Fallback order: a null or blank value is replaced by defaultValue, and a value that
         ' fails to parse is replaced by defaultValue too. Example: "abc" with default "5" returns

@@ -27,6 +27,7 @@ Public Class SQL
 
     Public Sub Disconnect()
         If _SQLConnection IsNot Nothing Then _SQLConnection.Close()
+        If _SQLConnection_for_non_queries IsNot Nothing Then _SQLConnection_for_non_queries.Close()
     End Sub
 
     Public Sub New(ByVal severUNC As String, _
@@ -75,7 +76,7 @@ Public Class SQL
     Public Function ExecuteNonQuery(ByVal query As String, _
                                     Optional ByVal timeOutInSeconds As Integer = 60) As Integer
         Dim batches() As String = _
-        System.Text.RegularExpressions.Regex.Split(query, "\bGO\b")
+        System.Text.RegularExpressions.Regex.Split(query, "^\s*GO\s*$", System.Text.RegularExpressions.RegexOptions.Multiline Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         Dim stmt As String
         ExecuteNonQuery = 0
         For Each stmt In batches
@@ -191,11 +192,13 @@ Public Class SQL
         ' Calling this without an active transaction does nothing.
         If Not _InTransaction Then Exit Sub
         _SQLTransaction.Commit()
+        _SQLTransaction = Nothing
         _InTransaction = False
     End Sub
     Public Sub RollbackSTransaction()
         If Not _InTransaction Then Exit Sub
         _SQLTransaction.Rollback()
+        _SQLTransaction = Nothing
         _InTransaction = False
     End Sub
 

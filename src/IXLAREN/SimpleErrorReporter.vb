@@ -106,9 +106,9 @@ Public Class SimpleErrorReporter
     Public Sub AddReportLine(ByVal Data As [String]())
         Dim CurrentLine As [String] = Nothing
         For Each value As [String] In Data
-            CurrentLine &= String.Format("{0},", value)
+            CurrentLine &= String.Format("""{0}"",", Replace(value, """", """"""))
         Next value
-        CurrentLine = CurrentLine.Remove(CurrentLine.Length - 1, 1)
+        If CurrentLine IsNot Nothing Then CurrentLine = CurrentLine.Remove(CurrentLine.Length - 1, 1)
         _Strings.Add(CurrentLine)
     End Sub
 

@@ -62,8 +62,8 @@ Public Class Reporter
     Private _fmtDate As String = "{0:" & Main.IsraeliDateFormat & "}"
 
     ''' <summary>
-    ''' This stays empty until the first shown row, and the group checks treat an empty store as the
-    ''' start of the report.
+    ''' This stays empty until the first shown row of each report, and the group checks treat an empty
+    ''' store as the start of the report.
     ''' </summary>
     Private _previousRow As New MyHash
 
@@ -248,6 +248,7 @@ Public Class Reporter
     ''' </summary>
     Private Sub Fill_Report_Parameters()
         TotalQueryColumns = _sqlReader.FieldCount
+        ShownColumns.Clear()
         For fi As Integer = 0 To TotalQueryColumns - 1
             ' Hidden columns and the first GroupingLevel columns are left out; the latter appear
             ' as group headers instead. Example: with GroupingLevel 2, columns 0 and 1 never
@@ -272,6 +273,9 @@ Public Class Reporter
     ''' <returns>A string, containing all rows of the report</returns>
     Private Function getReportBody(ByVal outputType As outputTypes) As String
         Dim reportBody As String = Nothing
+        ' Each report starts with no previous row and no grand totals.
+        _previousRow.Clear()
+        _grandTotals.Clear()
         ' HasRows guaranteed at least one row, so the first pass always has data.
         _sqlReaderEof = Not _sqlReader.Read()
         While True
@@ -398,8 +402,9 @@ skipNextDo:
                         Dim p As percentageColumn = _percentageColumns.Item(fi)
 
                         ' here we need to round, because an error of _fmtFloat
-                        ' that actually shows the round of the figure was discovered
-                        cellData = CLng(CDbl( _
+                        ' that actually shows the round of the figure was discovered. A zero
+                        ' denominator total leaves the cell empty.
+                        If summaryHash.Item(p.denominatorId) <> 0 Then cellData = CLng(CDbl( _
                                               summaryHash.Item(p.nominatorId) / _
                                               summaryHash.Item(p.denominatorId) * 100))
                     Else
@@ -447,8 +452,8 @@ skipNextDo:
                         Case outputTypes.csv : rowData += String.Format( _
                                                                         """{0}""{1}", summaryText, Repeat(",", tdWidth))
                     End Select
-                    tdWidth = -1
                 End If
+                tdWidth = -1
             End If
             If Not cellTemplate Is Nothing Then
                 Select Case outputType
@@ -584,11 +589,10 @@ skipNextDo:
         If _GroupingLevel = 0 Then Return Nothing
         Dim reportBody As String = Nothing
         For j As Integer = 0 To GroupingLevel - 1
-            ' A header for level j is written on the first shown row, or when its value, compared
-            ' as text, differs from the previous shown row. Each level is indented by two more
-            ' non-breaking spaces.
-            If _previousRow.Count <> 0 AndAlso _
-                _sqlReader.Item(j).ToString = _previousRow.Item(j).ToString Then
+            ' A header for level j is written on the first shown row, or when its value or an
+            ' enclosing level's value, compared as text, differs from the previous shown row. Each
+            ' level is indented by two more non-breaking spaces.
+            If _previousRow.Count <> 0 AndAlso Not groupChanged(j) Then
                 Continue For
             End If
             Select Case outputType
@@ -600,20 +604,31 @@ skipNextDo:
         Return reportBody
     End Function
 
+    ''' <summary>
+    ''' True when the current row's value at grouping level j, or at a level enclosing it, differs as
+    ''' text from the previous shown row's.
+    ''' </summary>
+    Private Function groupChanged(ByVal j As Integer) As Boolean
+        For k As Integer = 0 To j
+            If _sqlReader.Item(k).ToString <> _previousRow.Item(k).ToString Then Return True
+        Next
+        Return False
+    End Function
+
     Private Function Handle_Subtotals_Summary(ByVal outputType As outputTypes) As String
         If subtotalColumns.Count = 0 Then Return Nothing
         Dim summary As String = Nothing
         For Each key As Integer In subtotalColumns.Keys
             Dim print As Boolean = False
             ' At end of data every subtotal is printed, labelled with the key column's value from
-            ' the last shown row.
+            ' the last shown row. A subtotal with no counted row since its reset gets no line.
             If _sqlReaderEof Then
                 print = True
             ElseIf _previousRow.Contains(key) AndAlso _
                 Not _sqlReader.Item(key).ToString = _previousRow.Item(key).ToString Then
                 print = True
             End If
-            If Not print Then Continue For
+            If Not print OrElse Not _subtotals.ContainsKey(key) Then Continue For
 
             summary += _getSummaryLine(_subtotals(key), outputType, _
                                        String.Format(My.Resources.sSummaryForColumn, _previousRow.Item(key).ToString))
@@ -632,7 +647,7 @@ skipNextDo:
             Dim print As Boolean
 
             If _previousRow.Count = 0 OrElse _sqlReaderEof _
-                OrElse Not _sqlReader.Item(j).ToString = _previousRow.Item(j).ToString _
+                OrElse groupChanged(j) _
                 Then print = True Else print = False
             If Not print Then Continue For
 

@@ -21,7 +21,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),
-         Global.System.Configuration.DefaultSettingValueAttribute("http://www.smscenter.co.il/SendSMS.asmx")>
+         Global.System.Configuration.DefaultSettingValueAttribute("https://www.smscenter.co.il/SendSMS.asmx")>
         Public ReadOnly Property IXLAREN_Library_il_co_smscenter_www_SendSMS() As String
             Get
                 Return CType(Me("IXLAREN_Library_il_co_smscenter_www_SendSMS"), String)

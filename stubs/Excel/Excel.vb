@@ -105,6 +105,13 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        ''' <summary>The number of the range's first row.</summary>
+        Public ReadOnly Property Row As Integer
+            Get
+                Return _row
+            End Get
+        End Property
+
         Public ReadOnly Property Count As Integer
             Get
                 Return _rows * _columns

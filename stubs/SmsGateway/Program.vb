@@ -1,13 +1,18 @@
-' Stand-in for the SMS services, for machines that cannot reach them: a small HTTP server on
-' 127.0.0.1 that the library reaches through its proxy setting. It answers the HTTP gateway's
-' pages (send.php, get-credit.php, get-price.php) and the SOAP call SendMessagesV2. It checks each
+' Stand-in for the SMS services, for machines that cannot reach them: a small HTTPS proxy on
+' 127.0.0.1 that the library reaches through its proxy setting. A CONNECT to the services' hosts
+' gets TLS under a self-signed certificate, which it writes to CERT_FILE for the client to trust;
+' like the services, it takes logins only over HTTPS. It answers the HTTP gateway's pages
+' (send.php, get-credit.php, get-price.php) and the SOAP call SendMessagesV2. It checks each
 ' login against the accounts it is started with, counts the messages (parts times numbers), takes
 ' their price off the account's credit and answers prices from its table.
-' Start: dotnet SmsGateway.dll PORT CURRENCY USER:PASSWORD:CREDIT[,...] COUNTRY:PRICE[,...]
+' Start: dotnet SmsGateway.dll PORT CURRENCY USER:PASSWORD:CREDIT[,...] COUNTRY:PRICE[,...] CERT_FILE
 Imports System.Globalization
 Imports System.IO
 Imports System.Net
+Imports System.Net.Security
 Imports System.Net.Sockets
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Xml
 
@@ -17,6 +22,7 @@ Module Program
     Private ReadOnly Prices As New Dictionary(Of String, Decimal)
     Private Currency As String
     Private _reference As Integer = 0
+    Private Certificate As X509Certificate2
 
     Sub Main(ByVal args As String())
         Currency = args(1)
@@ -28,6 +34,15 @@ Module Program
         For Each price As String In args(3).Split(","c)
             Prices(price.Split(":"c)(0)) = Decimal.Parse(price.Split(":"c)(1), CultureInfo.InvariantCulture)
         Next
+        Using key As RSA = RSA.Create(2048)
+            Dim request As New CertificateRequest("CN=SMS services stand-in", key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
+            Dim hosts As New SubjectAlternativeNameBuilder()
+            hosts.AddDnsName("www.sms-gateway.example")
+            hosts.AddDnsName("www.smscenter.co.il")
+            request.CertificateExtensions.Add(hosts.Build())
+            Certificate = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddYears(1))
+        End Using
+        File.WriteAllText(args(4), Certificate.ExportCertificatePem())
         Dim listener As New TcpListener(IPAddress.Loopback, Integer.Parse(args(0)))
         listener.Start()
         Console.WriteLine("SMS gateway stand-in listening on 127.0.0.1:{0}", args(0))
@@ -41,8 +56,9 @@ Module Program
         Loop
     End Sub
 
-    ''' <summary>Reads one HTTP request, answers it and closes the connection.</summary>
-    Private Sub Serve(ByVal stream As NetworkStream)
+    ''' <summary>Reads one HTTP request, answers it and closes the connection. A CONNECT request is
+    ''' answered by TLS, and the request inside it is served the same way.</summary>
+    Private Sub Serve(ByVal stream As Stream)
         Dim requestLine As String = ReadLine(stream)
         Dim headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Do
@@ -50,6 +66,14 @@ Module Program
             If line = "" Then Exit Do
             headers(line.Substring(0, line.IndexOf(":"c))) = line.Substring(line.IndexOf(":"c) + 1).Trim()
         Loop
+        If requestLine.StartsWith("CONNECT ") Then
+            Write(stream, "HTTP/1.1 200 Connection established" & vbCrLf & vbCrLf)
+            Using tls As New SslStream(stream)
+                tls.AuthenticateAsServer(Certificate)
+                Serve(tls)
+            End Using
+            Return
+        End If
         If headers.ContainsKey("Expect") Then Write(stream, "HTTP/1.1 100 Continue" & vbCrLf & vbCrLf)
         Dim body(If(headers.ContainsKey("Content-Length"), Integer.Parse(headers("Content-Length")), 0) - 1) As Byte
         Dim offset As Integer = 0
@@ -59,8 +83,12 @@ Module Program
         Dim text As String = Encoding.UTF8.GetString(body)
 
         Dim answer As String
+        Dim status As String = "200 OK"
         SyncLock Credits
-            If headers.ContainsKey("SOAPAction") Then
+            If Not TypeOf stream Is SslStream Then
+                status = "403 Forbidden"
+                answer = "Logins are taken over HTTPS only"
+            ElseIf headers.ContainsKey("SOAPAction") Then
                 answer = SendMessagesV2(text)
             Else
                 Dim form As New Dictionary(Of String, String)
@@ -71,11 +99,11 @@ Module Program
             End If
         End SyncLock
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(answer)
-        Write(stream, String.Format("HTTP/1.1 200 OK{0}Content-Type: text/xml; charset=utf-8{0}Content-Length: {1}{0}Connection: close{0}{0}", vbCrLf, bytes.Length))
+        Write(stream, String.Format("HTTP/1.1 {2}{0}Content-Type: text/xml; charset=utf-8{0}Content-Length: {1}{0}Connection: close{0}{0}", vbCrLf, bytes.Length, status))
         stream.Write(bytes, 0, bytes.Length)
     End Sub
 
-    Private Function ReadLine(ByVal stream As NetworkStream) As String
+    Private Function ReadLine(ByVal stream As Stream) As String
         Dim line As New StringBuilder()
         Do
             Dim b As Integer = stream.ReadByte()
@@ -85,7 +113,7 @@ Module Program
         Loop
     End Function
 
-    Private Sub Write(ByVal stream As NetworkStream, ByVal text As String)
+    Private Sub Write(ByVal stream As Stream, ByVal text As String)
         Dim bytes As Byte() = Encoding.ASCII.GetBytes(text)
         stream.Write(bytes, 0, bytes.Length)
     End Sub
@@ -144,13 +172,12 @@ Module Program
     End Function
 
     ''' <summary>SMS parts of a message: 160 characters in one, 153 in each of up to three joined
-    ''' parts, half as many in Unicode; 0 for an empty or a longer message.</summary>
+    ''' parts, and 70 and 67 in Unicode; 0 for an empty or a longer message.</summary>
     Private Function Parts(ByVal text As String, ByVal unicode As Boolean) As Integer
-        Dim size As Integer = If(unicode, 2, 1)
         If text = "" Then Return 0
-        If text.Length <= 160 \ size Then Return 1
+        If text.Length <= If(unicode, 70, 160) Then Return 1
         For count As Integer = 2 To 3
-            If text.Length <= 153 * count \ size Then Return count
+            If text.Length <= If(unicode, 67, 153) * count Then Return count
         Next
         Return 0
     End Function

@@ -138,7 +138,7 @@ Public Class SMS
                 formValue(_appName), formValue(unsplitArray(numbersList)), formValue(message), formValue(isTestStr), _
                 formValue(_userName), formValue(_password), formValue(sourceNameOrPhoneNumber), formValue(isUnicodeString), formValue(destinationCountryCode), _minutesToExpire)
 
-        rsp = HTTP_POST("http://www.sms-gateway.example/sms/send.php", req)
+        rsp = HTTP_POST("https://www.sms-gateway.example/sms/send.php", req)
 
         Dim xDOC As New Xml.XmlDocument()
         xDOC.XmlResolver = Nothing
@@ -168,7 +168,7 @@ Public Class SMS
 
             'Get the requested information from the server
             Dim req = String.Format("user={0}&password={1}", formValue(_userName), formValue(_password))
-            Dim rsp = HTTP_POST("http://www.sms-gateway.example/sms/get-credit.php", req)
+            Dim rsp = HTTP_POST("https://www.sms-gateway.example/sms/get-credit.php", req)
 
             'Get error message if exist
             Dim xDOC As New Xml.XmlDocument
@@ -200,7 +200,7 @@ Public Class SMS
 
             'Get the requested information from the server
             Dim req = String.Format("user={0}&password={1}&country={2}", formValue(_userName), formValue(_password), countryCode)
-            Dim rsp = HTTP_POST("http://www.sms-gateway.example/sms/get-price.php", req)
+            Dim rsp = HTTP_POST("https://www.sms-gateway.example/sms/get-price.php", req)
 
             'Get error message if exist
             Dim xDOC As New Xml.XmlDocument
@@ -228,9 +228,10 @@ Public Class SMS
         Dim l1 As Integer = (ph - 7) * 2
         Dim l2 As Integer = (ph - 7) * 3
         If isUnicode Then
-            ph = ph \ 2
-            l1 = l1 \ 2
-            l2 = l2 \ 2
+            ' A Unicode SMS holds 70 characters, and 67 in each part of a joined message.
+            ph = 70
+            l1 = (ph - 3) * 2
+            l2 = (ph - 3) * 3
         End If
 
         If messageText.Length = 0 Then Return 0

@@ -24,9 +24,8 @@ Public Class reader
         WBook = excelApp.Workbooks.Open(_fileName, , True)
         WSheet = WBook.Sheets(sheet)
 
-        ' A lastRow of -1 takes the used range's row count, which counts from the first used row,
-        ' not from row 1.
-        If lastRow = -1 Then lastRow = WSheet.UsedRange.Rows.Count
+        ' A lastRow of -1 takes the used range's last row: its row count counts from its first row.
+        If lastRow = -1 Then lastRow = WSheet.UsedRange.Row + WSheet.UsedRange.Rows.Count - 1
 
         ' Each row maps column numbers, over the used columns, to the cells' values.
         Dim lastColumn As Integer = WSheet.UsedRange.Columns.Count
