@@ -40,8 +40,7 @@ Public Module Main
         year = ISODate.Substring(0, 4)
         month = ISODate.Substring(4, 2)
         day = ISODate.Substring(6, 2)
-        Dim ans As New DateTime(year, month, day)
-        Return ans
+        Return New DateTime(year, month, day)
     End Function
 
 #End Region
@@ -83,7 +82,6 @@ Public Module Main
     Function Unsplit(ByRef list As ICollection, Optional ByVal Seperator As String = ",") As String
         If list Is Nothing Then Return Nothing
         Dim UnsplitString As String = Nothing
-        Dim size As Integer = list.Count
         For Each Value As String In list
             If UnsplitString IsNot Nothing Then UnsplitString += Seperator
             UnsplitString += Value
@@ -353,7 +351,6 @@ Public Module Main
     Public Sub FTP_Upload(ByVal RemoteFileName As String, ByVal LocalFileName As String, ByVal LoginName As String, ByVal LoginPassword As String)
         ' get the object used to communicate with the server
         Dim Serverinfo As New Uri(RemoteFileName)
-        Dim Unicode As New UnicodeEncoding
         ' RemoteFileName must be a full ftp URI that includes the target file name.
         Dim request As FtpWebRequest = Net.WebRequest.Create(Serverinfo)
         request.Method = Net.WebRequestMethods.Ftp.UploadFile
@@ -476,7 +473,7 @@ Public Module Main
     Public Function HTTP_POST(ByVal URL As String, Optional ByVal DataToSend As String = Nothing) As String
         ' Get the object used to communicate with the server.
         Dim Serverinfo As New Uri(URL)
-        Dim unicode As New UTF8Encoding
+        Dim utf8 As New UTF8Encoding
         Dim webRequest As HttpWebRequest = Net.WebRequest.Create(Serverinfo)
 
         ' Without data the request stays a GET.
@@ -484,7 +481,7 @@ Public Module Main
             ' Only spaces are encoded here; the caller must encode other reserved characters in
             ' DataToSend.
             DataToSend = DataToSend.Replace(" ", "%20")
-            Dim byteContents As Byte() = unicode.GetBytes(DataToSend)
+            Dim byteContents As Byte() = utf8.GetBytes(DataToSend)
             ' Assign the metadata about the web form data sent
             webRequest.Method = "POST"
             webRequest.ContentType = "application/x-www-form-urlencoded"
@@ -596,14 +593,14 @@ Public Module Main
         ' Convert to strings
         For i As Integer = 0 To Bytes.Length - 2 Step 2
             ' translate to hex
-            Dim highBit As String = Bytes(i + 1).ToString("X")
+            Dim highByte As String = Bytes(i + 1).ToString("X")
             ' Padding to two digits keeps every code unit exactly four characters.
-            If highBit.Length = 1 Then highBit = "0" & highBit
-            Dim lowBit As String = Bytes(i).ToString("X")
-            If lowBit.Length = 1 Then lowBit = "0" & lowBit
+            If highByte.Length = 1 Then highByte = "0" & highByte
+            Dim lowByte As String = Bytes(i).ToString("X")
+            If lowByte.Length = 1 Then lowByte = "0" & lowByte
 
             ' Add hex
-            Ans += highBit + lowBit
+            Ans += highByte + lowByte
         Next
         Return Ans
     End Function
@@ -795,26 +792,26 @@ Public Module Main
             txt += vbCr
 
             ' counters
-            Dim row As Integer = 0
-            Dim lastRowBreak As Integer = 0
-            Dim firstQuote As Boolean = False
+            Dim position As Integer = 0
+            Dim fieldStart As Integer = 0
+            Dim inQuotes As Boolean = False
             Dim rowAL As New ArrayList
 
             ' rows and columns
-            Dim xcols As Integer = 0
+            Dim rowColumns As Integer = 0
             Dim value As String
             For Each ch As Char In txt
                 ' A doubled quote toggles the flag twice and leaves it unchanged. Separators and
                 ' CRs split only outside quotes, so a quoted field may span lines.
-                If ch = """"c Then firstQuote = Not firstQuote
+                If ch = """"c Then inQuotes = Not inQuotes
 
-                If ch = vbCr AndAlso xcols = 0 AndAlso txt.Substring(lastRowBreak, row - lastRowBreak).Trim = "" Then
+                If ch = vbCr AndAlso rowColumns = 0 AndAlso txt.Substring(fieldStart, position - fieldStart).Trim = "" Then
                     ' Ignore an empty line
-                    row += 1
+                    position += 1
                 Else
-                    If (ch = separator OrElse ch = vbCr) AndAlso Not firstQuote Then
+                    If (ch = separator OrElse ch = vbCr) AndAlso Not inQuotes Then
                         ' New column
-                        value = txt.Substring(lastRowBreak, row - lastRowBreak).Trim
+                        value = txt.Substring(fieldStart, position - fieldStart).Trim
                         ' Quotes are removed only when the trimmed field both starts and ends with
                         ' one; a quote inside an unquoted field is kept.
                         If value.StartsWith("""") AndAlso value.EndsWith("""") Then
@@ -823,31 +820,31 @@ Public Module Main
                             '    Double quotes are escaped as "" in csv, so they need to be unescaped here.
                             value = value.Replace("""""", """")
                         End If
-                        xcols += 1
+                        rowColumns += 1
                         rowAL.Add(value)
                         ' Skip past the separator or CR that ended this field.
-                        lastRowBreak = row + 1
+                        fieldStart = position + 1
                     End If
 
-                    If ch = vbCr AndAlso Not firstQuote Then
+                    If ch = vbCr AndAlso Not inQuotes Then
                         ' New row
-                        If xcols > 0 Then
+                        If rowColumns > 0 Then
                             _data.Add(rowAL)
                             rowAL = New ArrayList
 
                             ' Rows can differ in field count; cols is the widest row, and
                             ' cols(row) is the count for one row.
-                            If xcols > _maxColumns Then _maxColumns = xcols
-                            _columnsCount.Add(xcols)
+                            If rowColumns > _maxColumns Then _maxColumns = rowColumns
+                            _columnsCount.Add(rowColumns)
                             _rows += 1
-                            xcols = 0
+                            rowColumns = 0
                         End If
 
                     End If
                     ' -1 reads everything. Otherwise parsing stops once that many rows are stored
                     ' and the rest of the text is ignored; 0 returns with no rows.
                     If maxRowsToRead > -1 AndAlso _rows >= maxRowsToRead Then Exit Sub
-                    row += 1
+                    position += 1
                 End If
             Next
         End Sub
