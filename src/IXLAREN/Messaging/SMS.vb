@@ -15,8 +15,8 @@ Public Class SMS
             _provider = providerToUse
         End Sub
         Public Overrides Function ToString() As String
-            For Each s As Char In _providers.Keys
-                If _provider = _providers(s) Then Return s.ToString()
+            For Each key As Char In _providers.Keys
+                If _provider = _providers(key) Then Return key.ToString()
             Next
             Throw New Exception("No SMS Provider")
         End Function
@@ -91,26 +91,26 @@ Public Class SMS
     Private Function send_officeCore(ByVal destinationCountryCode As String, ByVal destinationPhoneNumbers As String, ByVal sourceNameOrPhoneNumber As String, ByVal message As String, ByVal isTest As Boolean, ByVal isUnicode As Boolean) As smsSendingResult
 
         Dim res As New smsSendingResult()
-        Dim s As New smsCenter.SendSMS
+        Dim service As New smsCenter.SendSMS
         Dim result As smsCenter.SendMessageReturnValues
-        Dim CurrentLine As [String] = Nothing
+        Dim recipients As String = Nothing
 
         _userName = "SMS_USERNAME"
         _password = "SMS_PASSWORD"
 
-        Dim numbersList As [String]() = destinationPhoneNumbers.Split(","c)
-        For Each number As [String] In numbersList
+        Dim numbersList As String() = destinationPhoneNumbers.Split(","c)
+        For Each number As String In numbersList
             While number.StartsWith("0")
                 number = number.Substring(1)
             End While
             Dim phoneNumber As String = destinationCountryCode & number
-            If Not (CurrentLine Is Nothing) Then
-                CurrentLine &= ","
+            If Not (recipients Is Nothing) Then
+                recipients &= ","
             End If
-            CurrentLine &= phoneNumber
+            recipients &= phoneNumber
         Next
 
-        result = s.SendMessagesV2(_userName, _password, sourceNameOrPhoneNumber, CurrentLine, "", message, smsCenter.SMSOperation.Push, 0, _minutesToExpire, smsCenter.MessageOptions.Concatenated, 0)
+        result = service.SendMessagesV2(_userName, _password, sourceNameOrPhoneNumber, recipients, "", message, smsCenter.SMSOperation.Push, 0, _minutesToExpire, smsCenter.MessageOptions.Concatenated, 0)
 
         If result <> smsCenter.SendMessageReturnValues.OK Then Throw New Exception(result.ToString())
 
@@ -121,8 +121,8 @@ Public Class SMS
         If providers(_provider.ToString()) = IXLAREN.Messaging.provider.officeCore Then Return send_officeCore(destinationCountryCode, destinationPhoneNumbers, sourceNameOrPhoneNumber, message, isTest, isUnicode)
 
         'Remove leading zeros in phone numbers ( if exist )
-        Dim numbersList As [String]() = destinationPhoneNumbers.Split(","c)
-        For i As Integer = 0 To Microsoft.VisualBasic.UBound(numbersList)
+        Dim numbersList As String() = destinationPhoneNumbers.Split(","c)
+        For i As Integer = 0 To UBound(numbersList)
             While numbersList(i).StartsWith("0")
                 numbersList(i) = numbersList(i).Substring(1)
             End While
@@ -181,13 +181,13 @@ Public Class SMS
             End If
 
             'Read the credit
-            Dim d As New sum
-            d.a = xDOC.SelectSingleNode("/root/credit").InnerText
-            d.currency = xDOC.SelectSingleNode("/root/currency").InnerText
+            Dim credit As New sum
+            credit.a = xDOC.SelectSingleNode("/root/credit").InnerText
+            credit.currency = xDOC.SelectSingleNode("/root/currency").InnerText
 
             'Save this credit and return the data
-            _currentCredit = d
-            Return d
+            _currentCredit = credit
+            Return credit
         End Get
     End Property
 
@@ -213,43 +213,43 @@ Public Class SMS
             End If
 
             'Read the pricing table
-            Dim d As New sum
-            d.a = xDOC.SelectSingleNode("/root/price").InnerText
-            d.currency = xDOC.SelectSingleNode("/root/currency").InnerText
+            Dim price As New sum
+            price.a = xDOC.SelectSingleNode("/root/price").InnerText
+            price.currency = xDOC.SelectSingleNode("/root/currency").InnerText
 
             'Save this pricing and return the data
-            _currentPricing.Add(countryCode, d)
-            Return d
+            _currentPricing.Add(countryCode, price)
+            Return price
         End Get
     End Property
 
     Public Shared Function getSMSCountForMessage(ByVal messageText As String, ByVal isUnicode As Boolean) As Integer
-        Dim ph As Integer = 160
-        Dim l1 As Integer = (ph - 7) * 2
-        Dim l2 As Integer = (ph - 7) * 3
+        Dim oneMessageLength As Integer = 160
+        Dim twoMessagesLength As Integer = (oneMessageLength - 7) * 2
+        Dim threeMessagesLength As Integer = (oneMessageLength - 7) * 3
         If isUnicode Then
             ' A Unicode SMS holds 70 characters, and 67 in each part of a joined message.
-            ph = 70
-            l1 = (ph - 3) * 2
-            l2 = (ph - 3) * 3
+            oneMessageLength = 70
+            twoMessagesLength = (oneMessageLength - 3) * 2
+            threeMessagesLength = (oneMessageLength - 3) * 3
         End If
 
         If messageText.Length = 0 Then Return 0
-        If messageText.Length <= ph Then Return 1
-        If messageText.Length <= l1 Then Return 2
-        If messageText.Length <= l2 Then Return 3
+        If messageText.Length <= oneMessageLength Then Return 1
+        If messageText.Length <= twoMessagesLength Then Return 2
+        If messageText.Length <= threeMessagesLength Then Return 3
         Throw New Exception(My.Resources.Resources.exMessageIsTooLongToSendAs3Messages)
     End Function
 
     Private Function String_to_Unicode_Hex(ByVal Str As String) As String
-        Dim c1 As Byte() = System.Text.Encoding.Unicode.GetBytes(Str)
+        Dim bytes As Byte() = System.Text.Encoding.Unicode.GetBytes(Str)
         Dim res As String = Nothing
-        For iy As Integer = 0 To c1.Length - 2 Step 2
-            Dim c As String = c1(iy + 1).ToString("X")
-            If c.Length = 1 Then c = "0" & c
-            Dim cd As String = c1(iy).ToString("X")
-            If cd.Length = 1 Then cd = "0" & cd
-            res &= c & cd
+        For i As Integer = 0 To bytes.Length - 2 Step 2
+            Dim highByte As String = bytes(i + 1).ToString("X")
+            If highByte.Length = 1 Then highByte = "0" & highByte
+            Dim lowByte As String = bytes(i).ToString("X")
+            If lowByte.Length = 1 Then lowByte = "0" & lowByte
+            res &= highByte & lowByte
         Next
         Return res
     End Function
