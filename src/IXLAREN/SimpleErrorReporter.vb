@@ -3,7 +3,7 @@ Public Class SimpleErrorReporter
 
 #Region "Variables"
 
-    Private _Strings As New ArrayList()
+    Private _reportLines As New ArrayList()
     Private _Columns As New ArrayList()
     Private _defaultEncoding As System.Text.Encoding = System.Text.Encoding.Default
 
@@ -13,7 +13,7 @@ Public Class SimpleErrorReporter
 
     Public ReadOnly Property errorsExists() As Boolean
         Get
-            Return _Strings.Count > 0
+            Return _reportLines.Count > 0
         End Get
     End Property
 
@@ -21,12 +21,12 @@ Public Class SimpleErrorReporter
 
 #Region "Create/Destroy"
 
-    Public Sub New(Optional ByVal ColumnNames() As [String] = Nothing)
+    Public Sub New(Optional ByVal ColumnNames() As String = Nothing)
         If ColumnNames Is Nothing Then
             AddColumn(My.Resources.Resources.sError)
             AddColumn(My.Resources.Resources.sMoreInfo)
         Else
-            For Each Value As [String] In ColumnNames
+            For Each Value As String In ColumnNames
                 AddColumn(Value)
             Next
         End If
@@ -36,7 +36,7 @@ Public Class SimpleErrorReporter
 
 #Region "Functions"
 
-    Sub AddColumn(ByVal ColumnName As [String])
+    Sub AddColumn(ByVal ColumnName As String)
         _Columns.Add(ColumnName)
     End Sub
 
@@ -44,7 +44,7 @@ Public Class SimpleErrorReporter
         _Columns.AddRange(ColumnNames)
     End Sub
 
-    Sub AddColumns(ByRef ColumnNames As [String]())
+    Sub AddColumns(ByRef ColumnNames As String())
         _Columns.AddRange(ColumnNames)
     End Sub
 
@@ -53,7 +53,7 @@ Public Class SimpleErrorReporter
     End Sub
 
     Sub clearReport()
-        _Strings.Clear()
+        _reportLines.Clear()
     End Sub
 
     Sub showReport(Optional ByVal encoding As System.Text.Encoding = Nothing)
@@ -61,55 +61,55 @@ Public Class SimpleErrorReporter
 
         If Not (encoding Is Nothing) Then _defaultEncoding = encoding
 
-        Dim Temp As [String] = Nothing
-        Dim f As Integer = 0
+        Dim reportFileName As String = Nothing
+        Dim counter As Integer = 0
 
         Do
-            f = f + 1
-            Temp = String.Format("{0}\{1:yyyy-MM-dd}-{2:0000}.csv", System.Environment.CurrentDirectory, Now, f)
-        Loop Until Not System.IO.File.Exists(Temp)
+            counter = counter + 1
+            reportFileName = String.Format("{0}\{1:yyyy-MM-dd}-{2:0000}.csv", System.Environment.CurrentDirectory, Now, counter)
+        Loop Until Not System.IO.File.Exists(reportFileName)
 
-        For Each C As [String] In _Columns
-            System.IO.File.AppendAllText(Temp, C, _defaultEncoding)
-            System.IO.File.AppendAllText(Temp, ",", _defaultEncoding)
+        For Each column As String In _Columns
+            System.IO.File.AppendAllText(reportFileName, column, _defaultEncoding)
+            System.IO.File.AppendAllText(reportFileName, ",", _defaultEncoding)
         Next
-        System.IO.File.AppendAllText(Temp, vbNewLine, _defaultEncoding)
+        System.IO.File.AppendAllText(reportFileName, vbNewLine, _defaultEncoding)
 
-        For Each R As [String] In _Strings
-            System.IO.File.AppendAllText(Temp, R, _defaultEncoding)
-            System.IO.File.AppendAllText(Temp, vbNewLine, _defaultEncoding)
+        For Each line As String In _reportLines
+            System.IO.File.AppendAllText(reportFileName, line, _defaultEncoding)
+            System.IO.File.AppendAllText(reportFileName, vbNewLine, _defaultEncoding)
         Next
 
         'Open the error report
-        Main.Open_File(Temp)
+        Main.Open_File(reportFileName)
 
     End Sub
 
     Public Sub AddReportLine(ByVal ParamArray rowData() As Object)
-        Dim TempReport As [String] = Nothing
-        Dim r As String
+        Dim line As String = Nothing
+        Dim value As String
         Dim i As Integer
 
-        For i = 0 To Microsoft.VisualBasic.UBound(rowData)
-            If TempReport IsNot Nothing Then
-                TempReport &= ","
+        For i = 0 To UBound(rowData)
+            If line IsNot Nothing Then
+                line &= ","
             End If
-            r = ""
+            value = ""
             If Not (rowData(i) Is Nothing) Then
-                r = rowData(i).ToString
+                value = rowData(i).ToString
             End If
-            TempReport &= """" & Replace(r, """", """""") & """"
+            line &= """" & Replace(value, """", """""") & """"
         Next
-        _Strings.Add(TempReport)
+        _reportLines.Add(line)
     End Sub
 
-    Public Sub AddReportLine(ByVal Data As [String]())
-        Dim CurrentLine As [String] = Nothing
-        For Each value As [String] In Data
+    Public Sub AddReportLine(ByVal Data As String())
+        Dim CurrentLine As String = Nothing
+        For Each value As String In Data
             CurrentLine &= String.Format("""{0}"",", Replace(value, """", """"""))
         Next value
         If CurrentLine IsNot Nothing Then CurrentLine = CurrentLine.Remove(CurrentLine.Length - 1, 1)
-        _Strings.Add(CurrentLine)
+        _reportLines.Add(CurrentLine)
     End Sub
 
 #End Region
