@@ -124,9 +124,8 @@ Public Class Reporter
     End Property
 
     Public Sub addPercentageColumn(ByVal columnId As Integer, ByVal nominatorId As Integer, ByVal denominatorId As Integer)
-        Dim p As New percentageColumn(columnId, nominatorId, denominatorId)
         ' Add throws if the column already has a percentage definition.
-        Me._percentageColumns.Add(columnId, p)
+        Me._percentageColumns.Add(columnId, New percentageColumn(columnId, nominatorId, denominatorId))
     End Sub
 
     ''' <summary>
@@ -234,8 +233,7 @@ Public Class Reporter
             ' Only column names are needed here, so the header can be built after all rows are
             ' read, as long as the reader is still open.
             Dim reportHeader As String = _getReportHeader(outputType)
-            Dim CombineHeaderAndBody As String = _combineHeaderAndBody(reportBody, reportHeader, outputType)
-            Return CombineHeaderAndBody
+            Return _combineHeaderAndBody(reportBody, reportHeader, outputType)
         Finally
             ' Closing the reader frees the shared connection for the next query.
             If Not _sqlReader Is Nothing Then _sqlReader.Close()
@@ -404,9 +402,9 @@ skipNextDo:
                         ' here we need to round, because an error of _fmtFloat
                         ' that actually shows the round of the figure was discovered. A zero
                         ' denominator total leaves the cell empty.
-                        If summaryHash.Item(p.denominatorId) <> 0 Then cellData = CLng(CDbl( _
+                        If summaryHash.Item(p.denominatorId) <> 0 Then cellData = CLng( _
                                               summaryHash.Item(p.nominatorId) / _
-                                              summaryHash.Item(p.denominatorId) * 100))
+                                              summaryHash.Item(p.denominatorId) * 100)
                     Else
                         cellData = CLng(summaryHash.Item(fi))
                     End If
@@ -416,9 +414,8 @@ skipNextDo:
                         Dim p As percentageColumn = _percentageColumns.Item(fi)
                         ' Float percentages keep their fraction. A zero denominator total gives
                         ' infinity or NaN in this Double division.
-                        cellData = CDbl( _
-                                        summaryHash.Item(p.nominatorId) / _
-                                        summaryHash.Item(p.denominatorId) * 100)
+                        cellData = summaryHash.Item(p.nominatorId) / _
+                                   summaryHash.Item(p.denominatorId) * 100
                     Else
                         cellData = summaryHash.Item(fi)
                     End If
@@ -545,11 +542,11 @@ skipNextDo:
         If grandTotalColumns.Length > 0 Then
             For Each i As Integer In grandTotalColumns
                 If _sqlReader.IsDBNull(i) Then Continue For
-                Dim column As Double = CDbl(_sqlReader(i))
+                Dim value As Double = CDbl(_sqlReader(i))
                 If _grandTotals.ContainsKey(i) Then
-                    _grandTotals(i) += column
+                    _grandTotals(i) += value
                 Else
-                    _grandTotals(i) = column
+                    _grandTotals(i) = value
                 End If
             Next
         End If
@@ -667,8 +664,7 @@ skipNextDo:
         ' Nothing is printed when no grand total column had a non-null value.
         If _grandTotals.Count = 0 Then Return Nothing
         Dim label As String = My.Resources.sGrandTotal
-        Dim summary As String = _getSummaryLine(_grandTotals, outputType, label)
-        Return summary
+        Return _getSummaryLine(_grandTotals, outputType, label)
     End Function
 End Class
 End Namespace
