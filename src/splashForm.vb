@@ -7,13 +7,13 @@ Public Class splashForm
 
     Private Sub pleaseWaitTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles pleaseWaitTimer.Tick
         If addDotsToPleaseWaitMessage Then
-            Dim m As Integer = (_pleaseWaitCounter + 1) Mod _dotsToAddToPleaseWaitMessage
-            If (m > _pleaseWaitCounter) Then
+            Dim nextCounter As Integer = (_pleaseWaitCounter + 1) Mod _dotsToAddToPleaseWaitMessage
+            If (nextCounter > _pleaseWaitCounter) Then
                 message.Text &= "."
             Else
                 message.Text = message.Text.Remove(message.Text.Length - (_dotsToAddToPleaseWaitMessage - 1))
             End If
-            _pleaseWaitCounter = m
+            _pleaseWaitCounter = nextCounter
         End If
     End Sub
 

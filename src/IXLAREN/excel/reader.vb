@@ -15,7 +15,7 @@ Public Class reader
         Dim WBook As Microsoft.Office.Interop.Excel.Workbook
         Dim WSheet As Microsoft.Office.Interop.Excel.Worksheet
 
-        Dim Sheets As Dictionary(Of Integer, Dictionary(Of Integer, Object)) = _
+        Dim sheetRows As Dictionary(Of Integer, Dictionary(Of Integer, Object)) = _
                 New Dictionary(Of Integer, Dictionary(Of Integer, Object))
 
         ' Starts a late-bound Excel instance through COM.
@@ -34,12 +34,12 @@ Public Class reader
             For column As Integer = 1 To lastColumn
                 cells(column) = WSheet.Cells(row, column).Value
             Next
-            Sheets(row) = cells
+            sheetRows(row) = cells
         Next
         WBook.Close()
         excelApp.Quit()
 
-        Return Sheets
+        Return sheetRows
     End Function
 End Class
 End Namespace
