@@ -1,4 +1,4 @@
-' Each job here saves a file and hands it to the desktop, which Mono cannot do on Linux: these
+' Each call here saves a file and hands it to the desktop, which Mono cannot do on Linux: these
 ' tests check all that comes before the hand-off.
 Public Class HandOffTests
     Inherits FolderTest

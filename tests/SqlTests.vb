@@ -9,7 +9,7 @@ Public Class SqlTests
 
     <Fact>
     Public Sub RunsScriptsScalarsReadersAndCounts()
-        Dim sql As SQL = Connect("job17")
+        Dim sql As SQL = Connect("scripts")
         sql.table("people").drop()
         Dim changed As Integer = sql.ExecuteNonQuery("create table people (id int, name nvarchar(50), salary money)" & vbCrLf & "GO" & vbCrLf &
             "insert into people values (1, 'Ann', 10.5), (2, 'Ben', 20)" & vbCrLf & "go" & vbCrLf & "insert into people values (3, 'GO Cy', null)")
@@ -28,7 +28,7 @@ Public Class SqlTests
 
     <Fact>
     Public Sub CommitsAndRollsBackTransactions()
-        Dim sql As SQL = Connect("job18")
+        Dim sql As SQL = Connect("transactions")
         sql.table("ledger").drop()
         sql.ExecuteNonQuery("create table ledger (amount int)")
         sql.BeginTransaction()
@@ -49,7 +49,7 @@ Public Class SqlTests
 
     <Fact>
     Public Sub DropsTruncatesAndFindsTables()
-        Dim sql As SQL = Connect("job19")
+        Dim sql As SQL = Connect("tables")
         sql.table("@tmp").drop()
         Assert.False(sql.table("@tmp").exists())
         sql.ExecuteNonQuery("create table [@tmp] (x int); insert into [@tmp] values (1)")
@@ -64,19 +64,19 @@ Public Class SqlTests
 
     <Fact>
     Public Sub RefusesAWrongPassword()
-        Dim ex = Assert.ThrowsAny(Of Exception)(Function() New SQL(Server, "job17", False, User, "wrong"))
+        Dim ex = Assert.ThrowsAny(Of Exception)(Function() New SQL(Server, "scripts", False, User, "wrong"))
         Assert.Contains("Login failed for user 'sa'", ex.Message)
     End Sub
 
     <Fact>
     Public Sub NeedsAPasswordWithoutATrustedConnection()
-        Dim ex = Assert.Throws(Of Exception)(Function() New SQL(Server, "job17", False, "bob"))
+        Dim ex = Assert.Throws(Of Exception)(Function() New SQL(Server, "scripts", False, "bob"))
         Assert.Equal("SQL login password must be defined for user bob, when not using trusted connection", ex.Message)
     End Sub
 
     <Fact>
     Public Sub ReportsAFailingStatementWithTheServersMessage()
-        Dim sql As SQL = Connect("job17")
+        Dim sql As SQL = Connect("scripts")
         Dim ex = Assert.Throws(Of Exception)(Function() sql.ExecuteNonQuery("insert into no_such_table values (1)"))
         Assert.StartsWith("Error running query: insert into no_such_table values (1)", ex.Message)
         Assert.Contains("no such table: no_such_table", ex.Message)
